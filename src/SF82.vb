@@ -338,7 +338,7 @@ Public Class SF82
                 Writer.WriteElementString("Type", Type)
                 Writer.WriteStartElement("Outputs")
                 ' All outputs of one parameter share the same Unit.
-                For val = 0 To Vl.Count - 1
+                For val As Integer = 0 To Vl.Count - 1
                     Writer.WriteStartElement("Output")
                     Writer.WriteElementString("Value", Vl(val))
                     Writer.WriteElementString("Unit", Unt)

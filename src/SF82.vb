@@ -37,7 +37,7 @@ Public Class SF82
     Private Function GetParamRegs(ParamName As String) As UInt16()
         ParamName = ParamName.ToLower
         Select Case ParamName
-            Case "address", "node", "adr", "slave" 'Return device slave address
+            Case "address", "node", "adr", "slave", "slave id", "addr" 'Return device slave address
                 Return {0US}
             Case "id" 'Return device ID
                 Return {1US}
@@ -387,7 +387,7 @@ Public Class SF82
         Type = "Standard"
         Dim Index As Byte = 0, Bit As Byte
         Select Case ParamLower
-            Case "address", "node", "slave", "slave id", "addr" 'Return device slave address
+            Case "address", "node", "adr", "slave", "slave id", "addr" 'Return device slave address
                 Value(0) = Regs(0)
             Case "id" 'Return device ID
                 Value(0) = Regs(1)
@@ -406,7 +406,9 @@ Public Class SF82
                 Value(0) = Regs(7)
             Case "day of cal" 'Return day of calibration
                 Value(0) = Regs(8)
-            Case "dp" 'Return dew point
+            Case "temperature unit"
+                Value(0) = Regs(100)
+            Case "dew point", "dp" 'Return dew point
                 Value(0) = GetFloat(Regs(17), Regs(18), 1)
                 Unit = "°CDp"
             Case "temperature" 'Return temperature
@@ -444,11 +446,9 @@ Public Class SF82
                 ' 0x5 give "1A-005".
                 Value(0) = Hex(Regs(2)) & "-" & Regs(3).ToString("X3")
             Case "last cal date" 'Last calibration date
-                ' The date is built as day/month/year and parsed with the current culture.
-                ' Registers 5, 3, 2021 give "5/3/2021", which a day-first culture formats as
-                ' 05-Mar-21.
-                Dim Sep As String() = {Regs(8), "/", Regs(7), "/", Regs(6)}
-                Dim Dt As String = Convert.ToDateTime(String.Concat(Sep)).ToString("dd-MMM-yy")
+                ' The date is built from the year, month and day registers, not parsed from text,
+                ' so registers 2021, 3, 5 give 05-Mar-21 and the culture only names the month.
+                Dim Dt As String = New Date(Regs(6), Regs(7), Regs(8)).ToString("dd-MMM-yy")
                 Value(0) = Dt.ToString()
             Case "raw" 'Raw freuency o/p
                 Value(0) = GetFloat(Regs(10), Regs(11), 6)

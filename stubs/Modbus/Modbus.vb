@@ -73,18 +73,16 @@ Namespace Modbus.Device
         ''' four bytes of the request.
         ''' </summary>
         Private Function Request(Slave As Byte, FunctionCode As Byte, Body As Byte(), ByteCount As Integer) As Byte()
-            Dim Frame As New List(Of Byte) From {Slave, FunctionCode}
-            Frame.AddRange(Body)
-            Frame.AddRange(Words({Crc(Frame.ToArray(), Frame.Count)}).Reverse())
+            Dim Frame As Byte() = WithCrc(New Byte() {Slave, FunctionCode}.Concat(Body).ToArray())
             Dim Attempt As Integer = 0
             Do
                 Try
                     Transport.Port.DiscardInBuffer()
-                    Transport.Port.Write(Frame.ToArray(), 0, Frame.Count)
+                    Transport.Port.Write(Frame, 0, Frame.Length)
                     Dim Reply As Byte() = ReadBytes(3)
                     Dim Rest As Integer = If(Reply(1) = (FunctionCode Or &H80), 2, If(FunctionCode = 3, Reply(2) + 2, 5))
                     Reply = Reply.Concat(ReadBytes(Rest)).ToArray()
-                    If Crc(Reply, Reply.Length - 2) <> (Reply(Reply.Length - 1) * 256 + Reply(Reply.Length - 2)) OrElse Reply(0) <> Slave Then
+                    If Not CrcMatches(Reply) OrElse Reply(0) <> Slave Then
                         Throw New InvalidDataException("The reply's node or CRC is wrong.")
                     ElseIf Reply(1) = (FunctionCode Or &H80) Then
                         Throw New IOException("Node " & Slave & " answered function " & FunctionCode & " with exception code " & Reply(2) & ".")
@@ -113,8 +111,19 @@ Namespace Modbus.Device
             Return Values.SelectMany(Function(v) New Byte() {CByte(v >> 8), CByte(v And &HFF)}).ToArray()
         End Function
 
-        ''' <summary>CRC-16 of Modbus RTU (polynomial A001, starting at FFFF); its low byte is sent first.</summary>
-        Friend Shared Function Crc(Frame As Byte(), Length As Integer) As UShort
+        ''' <summary>The frame with its CRC after it, low byte first.</summary>
+        Friend Shared Function WithCrc(Frame As Byte()) As Byte()
+            Dim Value As UShort = Crc(Frame, Frame.Length)
+            Return Frame.Concat({CByte(Value And &HFF), CByte(Value >> 8)}).ToArray()
+        End Function
+
+        ''' <summary>Whether the last two bytes of the frame are the CRC of the rest.</summary>
+        Friend Shared Function CrcMatches(Frame As Byte()) As Boolean
+            Return Crc(Frame, Frame.Length - 2) = Frame(Frame.Length - 1) * 256 + Frame(Frame.Length - 2)
+        End Function
+
+        ''' <summary>CRC-16 of Modbus RTU: polynomial A001, starting at FFFF.</summary>
+        Private Shared Function Crc(Frame As Byte(), Length As Integer) As UShort
             Dim Value As Integer = &HFFFF
             For i = 0 To Length - 1
                 Value = Value Xor Frame(i)

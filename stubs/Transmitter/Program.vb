@@ -49,12 +49,10 @@ Module Program
                     Case Else
                         Continue Do
                 End Select
-                If Frame(0) <> Regs(0) OrElse ModbusMaster.Crc(Frame, Frame.Length - 2) <> Frame(Frame.Length - 1) * 256 + Frame(Frame.Length - 2) Then
+                If Frame(0) <> Regs(0) OrElse Not ModbusMaster.CrcMatches(Frame) Then
                     Continue Do
                 End If
-                Dim Reply As Byte() = Answer(Frame)
-                Dim Crc As UShort = ModbusMaster.Crc(Reply, Reply.Length)
-                Line.Write(Reply.Concat({CByte(Crc And &HFF), CByte(Crc >> 8)}).ToArray())
+                Line.Write(ModbusMaster.WithCrc(Answer(Frame)))
             Loop
         Catch ex As IOException
         End Try

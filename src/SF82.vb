@@ -637,6 +637,7 @@ Public Class SF82
             Return DataTb
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return Nothing
         End Try
 
@@ -675,6 +676,7 @@ Public Class SF82
             Return DataTb
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return Nothing
         End Try
 
@@ -697,6 +699,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -715,6 +718,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -733,6 +737,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -751,6 +756,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -768,6 +774,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -785,6 +792,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
     End Function
@@ -799,6 +807,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
     End Function
@@ -813,6 +822,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
     End Function
@@ -872,6 +882,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(mb)
             Return False
         End Try
 
@@ -881,9 +892,10 @@ Public Class SF82
 #Region "Calibration"
     Public Function SetCalDate(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer, CalDate As Date) As Boolean
         Dim CalYear As Integer = CalDate.Year, CalMonth As Integer = CalDate.Month, CalDay As Integer = CalDate.Day
+        Dim Mb As MbusAndPort
 
         Try
-            Dim Mb As MbusAndPort = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
+            Mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
             System.Threading.Thread.Sleep(50)
             Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
             System.Threading.Thread.Sleep(50)
@@ -893,6 +905,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
 
         End Try
@@ -900,12 +913,12 @@ Public Class SF82
     End Function
 
     Public Function SetCalTable(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer, Dt As DataTable) As Boolean
-        Dim Mb As MbusAndPort = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
+        Dim Mb As MbusAndPort
         Dim L1 As New List(Of UInt16), L2 As New List(Of UInt16), L2ForMb As List(Of UInt16), L1ForMb As List(Of UInt16), SingalueLevel1 As String, SingalueLevel2 As String
         Dim Start As UInt16 = &H1004, VALArray As Integer() = New Integer(1) {}, VALArray2 As Integer() = New Integer(1) {}
 
-        ' The cells are converted here, before the Try, so a cell that is not a number throws to
-        ' the caller instead of returning False.
+        ' The cells are converted here, before the port is opened and before the Try, so a cell
+        ' that is not a number throws to the caller instead of returning False.
         For i = 0 To Dt.Rows.Count - 1
             SingalueLevel1 = CSng(Dt.Rows(i).Item(0))
             FloatToInts(SingalueLevel1, VALArray(1), VALArray(0))
@@ -924,6 +937,7 @@ Public Class SF82
         L1ForMb = New List(Of UInt16)(L2)
 
         Dim Regs As UInt16() = {}
+        Mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
 
         Try
             System.Threading.Thread.Sleep(50)
@@ -940,6 +954,7 @@ Public Class SF82
             Return True
 
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 
@@ -1080,19 +1095,19 @@ Public Class SF82
                 Case "o/p param"
                     Mb.Mbus.WriteSingleRegister(Node, 110US, GetOpParamVal(Value))
                 Case "param range hi"
-                    ' Value is text, parsed by FloatToInts, so text that does not parse is written
-                    ' as 0.0.
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    ' Value is text, parsed with CSng first, so text that does not parse throws and
+                    ' nothing is written.
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 113US, RegVals)
                 Case "param range lo"
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 111US, RegVals)
                 Case "u/r o/p"
                     Mb.Mbus.WriteSingleRegister(Node, 120US, GetmAVal(Value))
                 Case "o/r o/p"
                     Mb.Mbus.WriteSingleRegister(Node, 121US, GetmAVal(Value))
                 Case "pressure"
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 101US, RegVals)
                 Case "sensor fault"
                     Mb.Mbus.WriteSingleRegister(Node, 122US, GetmAVal(Value))
@@ -1103,22 +1118,22 @@ Public Class SF82
                     ' and a 25 ms pause, the same sequence as the table writes.
                     Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
                     System.Threading.Thread.Sleep(25)
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 3000US, RegVals)
                 Case "aout cal high"
                     Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
                     System.Threading.Thread.Sleep(25)
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 3002US, RegVals)
                 Case "aout dac cal low"
                     Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
                     System.Threading.Thread.Sleep(25)
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 3004US, RegVals)
                 Case "aout dac cal high"
                     Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
                     System.Threading.Thread.Sleep(25)
-                    FloatToInts(Value, RegVals(1), RegVals(0))
+                    FloatToInts(CSng(Value), RegVals(1), RegVals(0))
                     Mb.Mbus.WriteMultipleRegisters(Node, 3006US, RegVals)
             End Select
             DisposeMbusAndPort(Mb)
@@ -1189,13 +1204,14 @@ Public Class SF82
             WriteTimeout As Integer,
             Retries As Integer,
             RetryInterval As Integer) As UInt16()
+        Dim Mb As MbusAndPort, Regs As UInt16()
         Try
-            Dim Mb As MbusAndPort, Regs As UInt16()
             Mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
             Regs = Mb.Mbus.ReadHoldingRegisters(Node, StartAddr, Length)
             DisposeMbusAndPort(Mb)
             Return Regs
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return Nothing
         End Try
     End Function
@@ -1247,6 +1263,7 @@ Public Class SF82
             DisposeMbusAndPort(Mb)
             Return True
         Catch ex As Exception
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
     End Function

@@ -26,6 +26,8 @@ Public Class JobTests
             {"aout cal low dac", "1000.00000"}, {"aout cal high dac", "60000.00000"}}
         Using Line As New TransmitterProcess
             Assert.True(Device.SetParameters(1, Line.Port, 9600, 300, 300, 1, 50, Written.ToList()))
+            ' Text that is no number is refused, and the range written above stays.
+            Assert.False(Device.SetParam(1, Line.Port, 9600, 300, 300, 1, 50, "param range hi", "high"))
             Dim Xml = XDocument.Parse(Device.GetParameters(1, Line.Port, 9600, 300, 1, 50, Expected.Keys.ToArray()))
             Assert.Equal(Expected.Values, Xml.Descendants("Value").Select(Function(v) v.Value))
         End Using
@@ -41,7 +43,10 @@ Public Class JobTests
             Written.Rows.Add(Enumerable.Range(r * 20 - 100, 20).Select(Function(n) CObj(n / 4)).ToArray())
         Next
         Using Line As New TransmitterProcess
+            ' A call to a node that does not answer releases the port for the next call.
+            Assert.Null(Device.GetCorrectionTable(Line.Port, 2, 9600, 100, 0, 0))
             Assert.True(Device.SetMatrixTable(Line.Port, 1, 9600, 300, 300, 1, 50, Written))
+            Assert.False(Device.SetMatrixTable(Line.Port, 2, 9600, 100, 100, 0, 0, Written))
             Dim Table As DataTable = Device.GetCorrectionTable(Line.Port, 1, 9600, 300, 1, 50)
             Assert.Equal(17, Table.Rows.Count)
             Assert.Equal(20, Table.Columns.Count)
@@ -61,7 +66,9 @@ Public Class JobTests
             Written.Rows.Add(-60 + 5 * r, 0.5 + r / 8)
         Next
         Using Line As New TransmitterProcess
+            Assert.Null(Device.GetCalTable(Line.Port, 2, 9600, 100, 0, 0))
             Assert.True(Device.SetCalTable(Line.Port, 1, 9600, 300, 300, 1, 50, Written))
+            Assert.False(Device.SetCalTable(Line.Port, 2, 9600, 100, 100, 0, 0, Written))
             Dim Table As DataTable = Device.GetCalTable(Line.Port, 1, 9600, 300, 1, 50)
             Assert.Equal(16, Table.Rows.Count)
             For r = 0 To 15
@@ -74,6 +81,7 @@ Public Class JobTests
     <Fact>
     Public Sub SetCalDateWritesYearMonthAndDay()
         Using Line As New TransmitterProcess
+            Assert.False(Device.SetCalDate(Line.Port, 2, 9600, 100, 100, 0, 0, New Date(2021, 3, 25)))
             Assert.True(Device.SetCalDate(Line.Port, 1, 9600, 300, 300, 1, 50, New Date(2021, 3, 25)))
             Assert.Equal(New UInt16() {2021, 3, 25}, Read(Line.Port, 2003, 3))
             Assert.Equal(New UInt16() {42238}, Read(Line.Port, 500, 1))
@@ -83,10 +91,15 @@ Public Class JobTests
     <Fact>
     Public Sub ForcedOutputGoesTo3500To3507()
         Using Line As New TransmitterProcess
+            Assert.False(Device.SetForceOPParam(Line.Port, 2, 9600, 100, 100, 0, 0, 12.5))
             Assert.True(Device.SetForceOPParam(Line.Port, 1, 9600, 300, 300, 1, 50, 12.5))
+            Assert.False(Device.SetForceOPDACFS(Line.Port, 2, 9600, 100, 100, 0, 0, 1))
             Assert.True(Device.SetForceOPDACFS(Line.Port, 1, 9600, 300, 300, 1, 50, 1))
+            Assert.False(Device.SetForceOPmA(Line.Port, 2, 9600, 100, 100, 0, 0, 4))
             Assert.True(Device.SetForceOPmA(Line.Port, 1, 9600, 300, 300, 1, 50, 4))
+            Assert.False(Device.SetForceOPLowCal(Line.Port, 2, 9600, 100, 100, 0, 0))
             Assert.True(Device.SetForceOPLowCal(Line.Port, 1, 9600, 300, 300, 1, 50))
+            Assert.False(Device.SetForceOPHighCal(Line.Port, 2, 9600, 100, 100, 0, 0))
             Assert.True(Device.SetForceOPHighCal(Line.Port, 1, 9600, 300, 300, 1, 50))
             Assert.Equal(New UInt16() {&H4148, 0, &H3F80, 0, &H4080, 0, 1, 1}, Read(Line.Port, 3500, 8))
             Assert.Equal(New UInt16() {42157}, Read(Line.Port, 500, 1))
@@ -96,10 +109,13 @@ Public Class JobTests
     <Fact>
     Public Sub ForcedDacSwitchesOnAndOffAndBackToNormalOutput()
         Using Line As New TransmitterProcess
+            Assert.False(Device.SetForceDACOn(Line.Port, 2, 9600, 100, 100, 0, 0))
             Assert.True(Device.SetForceDACOn(Line.Port, 1, 9600, 300, 300, 1, 50))
             Assert.Equal(New UInt16() {42974}, Read(Line.Port, 500, 1))
+            Assert.False(Device.SetForceDACOff(Line.Port, 2, 9600, 100, 100, 0, 0))
             Assert.True(Device.SetForceDACOff(Line.Port, 1, 9600, 300, 300, 1, 50))
             Assert.Equal(New UInt16() {42947}, Read(Line.Port, 500, 1))
+            Assert.False(Device.SetNormalOutput(Line.Port, 2, 9600, 100, 100, 0, 0, "Dew point"))
             Assert.True(Device.SetNormalOutput(Line.Port, 1, 9600, 300, 300, 1, 50, "Dew point"))
             Assert.Equal(New UInt16() {1}, Read(Line.Port, 110, 1))
         End Using
@@ -108,7 +124,9 @@ Public Class JobTests
     <Fact>
     Public Sub RawRegistersAreWrittenAndRead()
         Using Line As New TransmitterProcess
+            Assert.Null(Device.ReadHoldingRegisters(2, Line.Port, 200, 1, 9600, 100, 100, 0, 0))
             Assert.True(Device.WriteSingleRegister(1, Line.Port, 9600, 300, 300, 200, 7, 1, 50))
+            Assert.False(Device.WriteMultipleRegisters(2, Line.Port, 201, {8US}, 9600, 100, 100, 0, 0))
             Assert.True(Device.WriteMultipleRegisters(1, Line.Port, 201, {8US, 65535US}, 9600, 300, 300, 1, 50))
             Assert.Equal(New UInt16() {7, 8, 65535}, Read(Line.Port, 200, 3))
         End Using
@@ -140,7 +158,10 @@ Public Class JobTests
     Public Sub BadNumbersThrowInSetCalTableAndGiveZeroWordsInFloatToInts()
         Dim Table As DataTable = CalTable()
         Table.Rows.Add("dry", "1")
-        Assert.Throws(Of InvalidCastException)(Function() Device.SetCalTable(Nowhere, 1, 9600, 300, 300, 1, 50, Table))
+        Using Line As New TransmitterProcess
+            Assert.Throws(Of InvalidCastException)(Function() Device.SetCalTable(Line.Port, 1, 9600, 300, 300, 1, 50, Table))
+            Assert.Equal(New UInt16() {1}, Read(Line.Port, 0, 1))
+        End Using
         Dim Low As UInt16 = 1, High As UInt16 = 1
         Device.FloatToInts("dry", Low, High)
         Assert.Equal({0US, 0US}, {Low, High})

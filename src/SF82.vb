@@ -914,29 +914,22 @@ Public Class SF82
 
     Public Function SetCalTable(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer, Dt As DataTable) As Boolean
         Dim Mb As MbusAndPort
-        Dim L1 As New List(Of UInt16), L2 As New List(Of UInt16), L2ForMb As List(Of UInt16), L1ForMb As List(Of UInt16), SingalueLevel1 As String, SingalueLevel2 As String
-        Dim Start As UInt16 = &H1004, VALArray As Integer() = New Integer(1) {}, VALArray2 As Integer() = New Integer(1) {}
+        Dim DewPointRegs As New List(Of UInt16), CRatioRegs As New List(Of UInt16), DewPoint As String, CRatio As String
+        Dim Start As UInt16 = &H1004, DewPointWords As UInt16() = New UInt16(1) {}, CRatioWords As UInt16() = New UInt16(1) {}
 
         ' The cells are converted here, before the port is opened and before the Try, so a cell
         ' that is not a number throws to the caller instead of returning False.
         For i = 0 To Dt.Rows.Count - 1
-            SingalueLevel1 = CSng(Dt.Rows(i).Item(0))
-            FloatToInts(SingalueLevel1, VALArray(1), VALArray(0))
-            L1.Add(CUShort(VALArray(0)))
-            L1.Add(CUShort(VALArray(1)))
-            SingalueLevel2 = CSng(Dt.Rows(i).Item(1))
-            FloatToInts(SingalueLevel2, VALArray2(1), VALArray2(0))
-            L2.Add(CUShort(VALArray2(0)))
-            L2.Add(CUShort(VALArray2(1)))
+            DewPoint = CSng(Dt.Rows(i).Item(0))
+            FloatToInts(DewPoint, DewPointWords(1), DewPointWords(0))
+            DewPointRegs.Add(DewPointWords(0))
+            DewPointRegs.Add(DewPointWords(1))
+            CRatio = CSng(Dt.Rows(i).Item(1))
+            FloatToInts(CRatio, CRatioWords(1), CRatioWords(0))
+            CRatioRegs.Add(CRatioWords(0))
+            CRatioRegs.Add(CRatioWords(1))
         Next
 
-        Dim tempAllList As List(Of UInt16) = New List(Of UInt16)(L1)
-        tempAllList.AddRange(L2)
-
-        L2ForMb = New List(Of UInt16)(L1)
-        L1ForMb = New List(Of UInt16)(L2)
-
-        Dim Regs As UInt16() = {}
         Mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
 
         Try
@@ -946,9 +939,9 @@ Public Class SF82
             ' Column 0 (dew point) goes to 4100 and column 1 (C-ratio) goes to 4140, the same
             ' layout GetCalTable reads. More than 20 rows would run column 0 into the C-ratio
             ' addresses.
-            Mb.Mbus.WriteMultipleRegisters(Node, Start, L2ForMb.ToArray())
+            Mb.Mbus.WriteMultipleRegisters(Node, Start, DewPointRegs.ToArray())
             System.Threading.Thread.Sleep(50)
-            Mb.Mbus.WriteMultipleRegisters(Node, Start + 40, L1ForMb.ToArray())
+            Mb.Mbus.WriteMultipleRegisters(Node, Start + 40, CRatioRegs.ToArray())
             DisposeMbusAndPort(Mb)
 
             Return True

@@ -832,57 +832,53 @@ Public Class SF82
 #Region "setting table"
     Public Function SetMatrixTable(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer, Dt As DataTable) As Boolean
         Dim Addr As UInt16 = &H10CC
-        Dim tbl As String() = New String(18) {}
+        Dim Cells As String() = New String(18) {}
         Dim y As Integer = 0, y2 As Integer = 0
-        Dim VALArray As Integer() = New Integer(1) {}
         Dim RegVals As UInt16() = New UInt16(1) {}
-        Dim VALArray1 As Integer() = New Integer(1) {}
-        Dim mb As MbusAndPort
-        mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
+        Dim Mb As MbusAndPort
+        Mb = GetNewMbus(Port, Baud, ReadTimeOut, WriteTimeout, Retries, RetryInterval)
 
         Try
             For i = 1 To 19
-                tbl(i - 1) = CStr(Dt.Rows(0).Item(i))
+                Cells(i - 1) = CStr(Dt.Rows(0).Item(i))
             Next
-            Dim arrVal1 As UInt16() = New UInt16((tbl.Length * 2) - 1) {}
+            Dim FirstRowRegs As UInt16() = New UInt16((Cells.Length * 2) - 1) {}
 
-            For i = 0 To UBound(tbl)
-                FloatToInts(CSng(tbl(i)), RegVals(1), RegVals(0))
-                arrVal1(y) = RegVals(0)
-                arrVal1(y + 1) = RegVals(1)
+            For i = 0 To UBound(Cells)
+                FloatToInts(CSng(Cells(i)), RegVals(1), RegVals(0))
+                FirstRowRegs(y) = RegVals(0)
+                FirstRowRegs(y + 1) = RegVals(1)
                 y = y + 2
             Next
 
-            mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
+            Mb.Mbus.WriteSingleRegister(Node, 500US, 42238US)
             Threading.Thread.Sleep(25)
             ' Row 0 skips its T column: 19 floats, or 38 registers, go to 4302-4339, the same
             ' place GetCorrectionTable reads them from.
-            mb.Mbus.WriteMultipleRegisters(Node, Addr + 2US, arrVal1)
+            Mb.Mbus.WriteMultipleRegisters(Node, Addr + 2US, FirstRowRegs)
             For i = 1 To Dt.Rows.Count - 1
-                Dim ListStr1 As String() = New String(Dt.Rows(i).ItemArray.Count - 1) {}
+                Cells = New String(Dt.Rows(i).ItemArray.Count - 1) {}
                 For j = 0 To 19
-                    ListStr1(j) = CStr(Dt.Rows(i).Item(j))
+                    Cells(j) = CStr(Dt.Rows(i).Item(j))
                 Next
-                tbl = New String(ListStr1.Length - 1) {}
-                ListStr1.CopyTo(tbl, 0)
-                Dim arrVal As UInt16() = New UInt16((tbl.Length * 2) - 1) {}
+                Dim RowRegs As UInt16() = New UInt16((Cells.Length * 2) - 1) {}
                 y2 = 0
-                For j = 0 To UBound(tbl)
-                    FloatToInts(CSng(tbl(j)), RegVals(1), RegVals(0))
-                    arrVal(y2) = RegVals(0)
-                    arrVal(y2 + 1) = RegVals(1)
+                For j = 0 To UBound(Cells)
+                    FloatToInts(CSng(Cells(j)), RegVals(1), RegVals(0))
+                    RowRegs(y2) = RegVals(0)
+                    RowRegs(y2 + 1) = RegVals(1)
                     y2 = y2 + 2
                 Next
                 Threading.Thread.Sleep(25)
                 ' &H28 is 40 registers, one row of 20 floats. Row 16 starts at 4940 and ends at
                 ' 4979, the end of the correction table. Dt must have at least 20 columns.
-                mb.Mbus.WriteMultipleRegisters(Node, (Addr + (i * &H28)), arrVal)
+                Mb.Mbus.WriteMultipleRegisters(Node, Addr + i * &H28, RowRegs)
             Next
-            DisposeMbusAndPort(mb)
+            DisposeMbusAndPort(Mb)
             Return True
 
         Catch ex As Exception
-            DisposeMbusAndPort(mb)
+            DisposeMbusAndPort(Mb)
             Return False
         End Try
 

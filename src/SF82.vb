@@ -489,7 +489,7 @@ Public Class SF82
     ''' gives two. Columns added by name alone are String columns, so cells hold text.
     ''' </summary>
     Public Function GetCorrectionTable(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, Retries As Integer, RetryInterval As Integer) As DataTable
-        Dim Blocks As New List(Of ModbusBlock), Mb As MbusAndPort, [Error] As New Exception
+        Dim Mb As MbusAndPort
         Dim DataTb As New DataTable
         Dim DataRw As DataRow
         Dim Regs As UInt16() = {}
@@ -510,7 +510,7 @@ Public Class SF82
                     ' Row 0 leaves column T empty and starts at i = 1, so registers 4300-4301 are
                     ' never put into the table. This matches SetMatrixTable, which writes row 0
                     ' from register 4302.
-                    RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                    RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                     DataRw(i) = RegVal
                 End If
             Next
@@ -533,7 +533,7 @@ Public Class SF82
             DataRw = DataTb.NewRow
             DataTb.Rows.Add(DataRw)
             For i = 0 To 19
-                RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                 DataRw(i) = RegVal
             Next
             DataRw = DataTb.NewRow
@@ -556,7 +556,7 @@ Public Class SF82
             DataRw = DataTb.NewRow
             DataTb.Rows.Add(DataRw)
             For i = 0 To 19
-                RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                 DataRw(i) = RegVal
             Next
             DataRw = DataTb.NewRow
@@ -578,7 +578,7 @@ Public Class SF82
             DataRw = DataTb.NewRow
             DataTb.Rows.Add(DataRw)
             For i = 0 To 19
-                RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                 DataRw(i) = RegVal
             Next
             DataRw = DataTb.NewRow
@@ -600,7 +600,7 @@ Public Class SF82
             DataRw = DataTb.NewRow
             DataTb.Rows.Add(DataRw)
             For i = 0 To 19
-                RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                 DataRw(i) = RegVal
             Next
             DataRw = DataTb.NewRow
@@ -622,7 +622,7 @@ Public Class SF82
             DataRw = DataTb.NewRow
             DataTb.Rows.Add(DataRw)
             For i = 0 To 19
-                RegVal = ModbusUtility.GetSingle(Regs(0 + i * 2), Regs(0 + i * 2 + 1))
+                RegVal = ModbusUtility.GetSingle(Regs(i * 2), Regs(i * 2 + 1))
                 DataRw(i) = RegVal
             Next
             DataRw = DataTb.NewRow

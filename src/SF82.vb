@@ -131,15 +131,15 @@ Public Class SF82
             Blocks As List(Of ModbusBlock),
             ByRef [Error] As Exception) As UInt16()
 
-        Dim j As Integer, Reply As UInt16() = {}, Regs As UInt16() = {}, NumBlocks As Integer
+        Dim j As Integer, Reply As UInt16() = {}, Regs As UInt16() = {}, BlockIndex As Integer
 
         Try
-            For NumBlocks = 0 To Blocks.Count - 1
+            For BlockIndex = 0 To Blocks.Count - 1
                 Try
                     If TypeOf (Mb) Is ModbusSerialMaster Then
-                        Reply = CType(Mb, ModbusSerialMaster).ReadHoldingRegisters(Node, Blocks(NumBlocks).From, Blocks(NumBlocks).To - Blocks(NumBlocks).From + 1US)
+                        Reply = CType(Mb, ModbusSerialMaster).ReadHoldingRegisters(Node, Blocks(BlockIndex).From, Blocks(BlockIndex).To - Blocks(BlockIndex).From + 1US)
                     ElseIf TypeOf (Mb) Is ModbusMaster Then
-                        Reply = CType(Mb, ModbusMaster).ReadHoldingRegisters(Node, Blocks(NumBlocks).From, Blocks(NumBlocks).To - Blocks(NumBlocks).From + 1US)
+                        Reply = CType(Mb, ModbusMaster).ReadHoldingRegisters(Node, Blocks(BlockIndex).From, Blocks(BlockIndex).To - Blocks(BlockIndex).From + 1US)
                     End If
                 Catch ex As Exception
                     [Error] = ex
@@ -148,10 +148,10 @@ Public Class SF82
 
                 ' The array only grows to the end of each new block, so a block that ends below
                 ' the current length is not copied. Ascending blocks always pass this test.
-                If Regs.Length - 1 < Blocks(NumBlocks).To Then
-                    ReDim Preserve Regs(Blocks(NumBlocks).To)
-                    For j = Blocks(NumBlocks).From To Blocks(NumBlocks).To
-                        Regs(j) = Reply(j - Blocks(NumBlocks).From)
+                If Regs.Length - 1 < Blocks(BlockIndex).To Then
+                    ReDim Preserve Regs(Blocks(BlockIndex).To)
+                    For j = Blocks(BlockIndex).From To Blocks(BlockIndex).To
+                        Regs(j) = Reply(j - Blocks(BlockIndex).From)
                     Next
                 End If
             Next
@@ -357,7 +357,7 @@ Public Class SF82
             ' end.
             Ms.Position = 0
             Dim Str As New StreamReader(Ms)
-            Xml = Str.ReadToEnd.ToString
+            Xml = Str.ReadToEnd
 
             Return Xml
 
@@ -448,9 +448,8 @@ Public Class SF82
             Case "last cal date" 'Last calibration date
                 ' The date is built from the year, month and day registers, not parsed from text,
                 ' so registers 2021, 3, 5 give 05-Mar-21 and the culture only names the month.
-                Dim Dt As String = New Date(Regs(6), Regs(7), Regs(8)).ToString("dd-MMM-yy")
-                Value(0) = Dt.ToString()
-            Case "raw" 'Raw freuency o/p
+                Value(0) = New Date(Regs(6), Regs(7), Regs(8)).ToString("dd-MMM-yy")
+            Case "raw" 'Raw frequency o/p
                 Value(0) = GetFloat(Regs(10), Regs(11), 6)
             Case "analog output param" 'Analog output parameter (off, dew point, ppmv)
                 Value(0) = GetAoutParam(Regs(110))
@@ -462,8 +461,6 @@ Public Class SF82
                 Value(0) = GetmA(Regs(120))
             Case "analog o/r o/p"
                 Value(0) = GetmA(Regs(121))
-            Case "pressure"
-                Value(0) = GetFloat(Regs(101), Regs(102), 1)
             Case "analog o/p temp sensor fault"
                 Value(0) = GetmA(Regs(123))
             Case "analog o/p dp sensor fault"
@@ -1167,12 +1164,11 @@ Public Class SF82
     Public Sub FloatToInts(floatval As String, ByRef Loword As UInt16, ByRef Hiword As UInt16)
         Try
             Dim val As Single = CSng(floatval)
-            Dim HiLoWord() As UInt16 = {0US, 0US}
             Dim bytes() As Byte = BitConverter.GetBytes(val)
             ' This relies on BitConverter's little-endian byte order. For 1.0 (0x3F800000) the
             ' result is Loword 0x0000 and Hiword 0x3F80.
-            Loword = CUShort((bytes(0) + (bytes(1) * &H100US)))
-            Hiword = CUShort((bytes(2) + (bytes(3) * &H100US)))
+            Loword = bytes(0) + bytes(1) * &H100US
+            Hiword = bytes(2) + bytes(3) * &H100US
             Return
         Catch ex As Exception
             Loword = 0US

@@ -479,7 +479,7 @@ Public Class SF82
     End Sub
 #End Region
 
-#Region "Axis Sync"
+#Region "Tables, output and registers"
     ''' <summary>
     ''' Builds 17 rows of 20 floats. Row r (r &gt;= 1) starts at register 4300 + 40r, and the last
     ''' row ends at 4979. Each read of 120 registers gives three rows, and the final read of 80
@@ -777,7 +777,7 @@ Public Class SF82
 
     End Function
 
-#Region "Set point one"
+#Region "Forced DAC and normal output"
     Public Function SetForceDACOn(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer) As Boolean
         Dim Mb As MbusAndPort
 
@@ -826,7 +826,7 @@ Public Class SF82
 
 #End Region
 
-#Region "setting table"
+#Region "Correction table"
     Public Function SetMatrixTable(Port As String, Node As Byte, Baud As Integer, ReadTimeOut As Integer, WriteTimeout As Integer, Retries As Integer, RetryInterval As Integer, Dt As DataTable) As Boolean
         Dim Addr As UInt16 = &H10CC
         Dim Cells As String() = New String(18) {}

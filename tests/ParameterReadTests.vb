@@ -34,7 +34,7 @@ Public Class ParameterReadTests
 
     <Fact>
     Public Sub NamesFarApartAreReadInBlocks()
-        ' Registers 0, 14, 110, 123 and 3000-3001 are too far apart for one read of at most 125.
+        ' Registers 0, 14, 110, 123 and 3000-3001 are too far apart for one read of at most 123 (MaxRegsPerRead).
         Using Line As New TransmitterProcess("14=16", "110=3", "123=4", "3000=16320")
             Dim Values = Read(Line.Port, 1, "address", "status", "analog output param", "analog o/p temp sensor fault", "aout cal low")
             Assert.Equal({"1"}, Values("address"))
